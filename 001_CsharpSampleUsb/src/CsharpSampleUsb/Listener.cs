@@ -20,6 +20,62 @@ namespace CsharpSampleUsb
 		#endregion
 
 		#region Constructors/Destructors
+		public Listener(TabPage page, Interop.hhdusbmcLib.Monitoring monitor)
+		{
+			this.page = page;
+			this.monitor = monitor;
+			CreateList();
+			// Each monitor event goes to the handler of the same name below.
+			monitor.OnGetCurrentFrameNumber += monitor_OnGetCurrentFrameNumber;
+			monitor.OnSetFrameLength += monitor_OnSetFrameLength;
+			monitor.OnGetFrameLength += monitor_OnGetFrameLength;
+			monitor.OnReleaseFrameLengthControl += monitor_OnReleaseFrameLengthControl;
+			monitor.OnTakeFrameLengthControl += monitor_OnTakeFrameLengthControl;
+			monitor.OnGetInterface += monitor_OnGetInterface;
+			monitor.OnClassOther += monitor_OnClassOther;
+			monitor.OnClassEndpoint += monitor_OnClassEndpoint;
+			monitor.OnClassInterface += monitor_OnClassInterface;
+			monitor.OnClassDevice += monitor_OnClassDevice;
+			monitor.OnVendorOther += monitor_OnVendorOther;
+			monitor.OnVendorEndpoint += monitor_OnVendorEndpoint;
+			monitor.OnVendorInterface += monitor_OnVendorInterface;
+			monitor.OnVendorDevice += monitor_OnVendorDevice;
+			monitor.OnClearFeatureToOther += monitor_OnClearFeatureToOther;
+			monitor.OnClearFeatureToEndpoint += monitor_OnClearFeatureToEndpoint;
+			monitor.OnClearFeatureToInterface += monitor_OnClearFeatureToInterface;
+			monitor.OnClearFeatureToDevice += monitor_OnClearFeatureToDevice;
+			monitor.OnSetFeatureToOther += monitor_OnSetFeatureToOther;
+			monitor.OnSetFeatureToEndpoint += monitor_OnSetFeatureToEndpoint;
+			monitor.OnSetFeatureToInterface += monitor_OnSetFeatureToInterface;
+			monitor.OnSetFeatureToDevice += monitor_OnSetFeatureToDevice;
+			monitor.OnGetStatusFromOther += monitor_OnGetStatusFromOther;
+			monitor.OnGetStatusFromInterface += monitor_OnGetStatusFromInterface;
+			monitor.OnGetStatusFromEndpoint += monitor_OnGetStatusFromEndpoint;
+			monitor.OnGetStatusFromDevice += monitor_OnGetStatusFromDevice;
+			monitor.OnResetPipe += monitor_OnResetPipe;
+			monitor.OnAbortPipe += monitor_OnAbortPipe;
+			monitor.OnSelectInterface += monitor_OnSelectInterface;
+			monitor.OnSelectConfiguration += monitor_OnSelectConfiguration;
+			monitor.OnControlTransfer += monitor_OnControlTransfer;
+			monitor.OnIsochTransfer += monitor_OnIsochTransfer;
+			monitor.OnGetConfiguration += monitor_OnGetConfiguration;
+			monitor.OnBulkOrInterruptTransfer += monitor_OnBulkOrInterruptTransfer;
+			monitor.OnSetDescriptorToInterface += monitor_OnSetDescriptorToInterface;
+			monitor.OnSetDescriptorToEndpoint += monitor_OnSetDescriptorToEndpoint;
+			monitor.OnSetDescriptorToDevice += monitor_OnSetDescriptorToDevice;
+			monitor.OnGetDescriptorFromInterface += monitor_OnGetDescriptorFromInterface;
+			monitor.OnGetDescriptorFromEndpoint += monitor_OnGetDescriptorFromEndpoint;
+			monitor.OnGetDescriptorFromDevice += monitor_OnGetDescriptorFromDevice;
+			monitor.OnQueryInterface += monitor_OnQueryInterface;
+			monitor.OnQueryText += monitor_OnQueryText;
+			monitor.OnQueryID += monitor_OnQueryID;
+			monitor.OnSurpriseRemoval += monitor_OnSurpriseRemoval;
+			monitor.OnUrb += monitor_OnUrb;
+			monitor.OnPacketDown += monitor_OnPacketDown;
+			monitor.OnPacketUp += monitor_OnPacketUp;
+			monitor.OnConnection += monitor_OnConnection;
+		}
+
 		private void CreateList()
 		{
 			if(! created_list)
