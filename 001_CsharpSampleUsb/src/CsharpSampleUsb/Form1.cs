@@ -58,7 +58,7 @@ namespace CsharpSampleUsb
 			{
 				// If creation fails, the constructor returns before the device list is filled and
 				// before the sink is registered.
-				mc = (Interop.hhdusbmcLib.UsbMonitor)Activator.CreateInstance(Type.GetTypeFromCLSID(new Guid("A47FBEF0-967F-4FD0-A7BD-921F86DE1368")));
+				mc = new Interop.hhdusbmcLib.UsbMonitor();
 			}
 			catch(Exception)
 			{
