@@ -12,6 +12,60 @@ Public Class Listener
     ''' as its single argument.
     ''' </summary>
     Public Delegate Sub DumpDelegate(ByVal str As String)
+    Public Sub New(ByVal page As TabPage, ByVal monitor As Monitoring)
+        Me.page = page
+        Me.monitor = monitor
+        CreateList()
+        ' Each monitor event goes to the handler of the same name below.
+        AddHandler monitor.OnGetCurrentFrameNumber, AddressOf monitor_OnGetCurrentFrameNumber
+        AddHandler monitor.OnSetFrameLength, AddressOf monitor_OnSetFrameLength
+        AddHandler monitor.OnGetFrameLength, AddressOf monitor_OnGetFrameLength
+        AddHandler monitor.OnReleaseFrameLengthControl, AddressOf monitor_OnReleaseFrameLengthControl
+        AddHandler monitor.OnTakeFrameLengthControl, AddressOf monitor_OnTakeFrameLengthControl
+        AddHandler monitor.OnGetInterface, AddressOf monitor_OnGetInterface
+        AddHandler monitor.OnClassOther, AddressOf monitor_OnClassOther
+        AddHandler monitor.OnClassEndpoint, AddressOf monitor_OnClassEndpoint
+        AddHandler monitor.OnClassInterface, AddressOf monitor_OnClassInterface
+        AddHandler monitor.OnClassDevice, AddressOf monitor_OnClassDevice
+        AddHandler monitor.OnVendorOther, AddressOf monitor_OnVendorOther
+        AddHandler monitor.OnVendorEndpoint, AddressOf monitor_OnVendorEndpoint
+        AddHandler monitor.OnVendorInterface, AddressOf monitor_OnVendorInterface
+        AddHandler monitor.OnVendorDevice, AddressOf monitor_OnVendorDevice
+        AddHandler monitor.OnClearFeatureToOther, AddressOf monitor_OnClearFeatureToOther
+        AddHandler monitor.OnClearFeatureToEndpoint, AddressOf monitor_OnClearFeatureToEndpoint
+        AddHandler monitor.OnClearFeatureToInterface, AddressOf monitor_OnClearFeatureToInterface
+        AddHandler monitor.OnClearFeatureToDevice, AddressOf monitor_OnClearFeatureToDevice
+        AddHandler monitor.OnSetFeatureToOther, AddressOf monitor_OnSetFeatureToOther
+        AddHandler monitor.OnSetFeatureToEndpoint, AddressOf monitor_OnSetFeatureToEndpoint
+        AddHandler monitor.OnSetFeatureToInterface, AddressOf monitor_OnSetFeatureToInterface
+        AddHandler monitor.OnSetFeatureToDevice, AddressOf monitor_OnSetFeatureToDevice
+        AddHandler monitor.OnGetStatusFromOther, AddressOf monitor_OnGetStatusFromOther
+        AddHandler monitor.OnGetStatusFromInterface, AddressOf monitor_OnGetStatusFromInterface
+        AddHandler monitor.OnGetStatusFromEndpoint, AddressOf monitor_OnGetStatusFromEndpoint
+        AddHandler monitor.OnGetStatusFromDevice, AddressOf monitor_OnGetStatusFromDevice
+        AddHandler monitor.OnResetPipe, AddressOf monitor_OnResetPipe
+        AddHandler monitor.OnAbortPipe, AddressOf monitor_OnAbortPipe
+        AddHandler monitor.OnSelectInterface, AddressOf monitor_OnSelectInterface
+        AddHandler monitor.OnSelectConfiguration, AddressOf monitor_OnSelectConfiguration
+        AddHandler monitor.OnControlTransfer, AddressOf monitor_OnControlTransfer
+        AddHandler monitor.OnIsochTransfer, AddressOf monitor_OnIsochTransfer
+        AddHandler monitor.OnGetConfiguration, AddressOf monitor_OnGetConfiguration
+        AddHandler monitor.OnBulkOrInterruptTransfer, AddressOf monitor_OnBulkOrInterruptTransfer
+        AddHandler monitor.OnSetDescriptorToInterface, AddressOf monitor_OnSetDescriptorToInterface
+        AddHandler monitor.OnSetDescriptorToEndpoint, AddressOf monitor_OnSetDescriptorToEndpoint
+        AddHandler monitor.OnSetDescriptorToDevice, AddressOf monitor_OnSetDescriptorToDevice
+        AddHandler monitor.OnGetDescriptorFromInterface, AddressOf monitor_OnGetDescriptorFromInterface
+        AddHandler monitor.OnGetDescriptorFromEndpoint, AddressOf monitor_OnGetDescriptorFromEndpoint
+        AddHandler monitor.OnGetDescriptorFromDevice, AddressOf monitor_OnGetDescriptorFromDevice
+        AddHandler monitor.OnQueryInterface, AddressOf monitor_OnQueryInterface
+        AddHandler monitor.OnQueryText, AddressOf monitor_OnQueryText
+        AddHandler monitor.OnQueryID, AddressOf monitor_OnQueryID
+        AddHandler monitor.OnSurpriseRemoval, AddressOf monitor_OnSurpriseRemoval
+        AddHandler monitor.OnUrb, AddressOf monitor_OnUrb
+        AddHandler monitor.OnPacketDown, AddressOf monitor_OnPacketDown
+        AddHandler monitor.OnPacketUp, AddressOf monitor_OnPacketUp
+        AddHandler monitor.OnConnection, AddressOf monitor_OnConnection
+    End Sub
     ''' <summary>
     ''' Items.Add returns the index of the new line. Assigning that index to SelectedIndex selects
     ''' the newest entry and scrolls it into view. This touches the control directly, so it must run
