@@ -1,4 +1,3 @@
-Imports Interop.hhdusbmcLib
 ''' <summary>
 ''' Opens a window with one tab per device, each logging that device's monitor events.
 ''' </summary>
