@@ -36,7 +36,7 @@ namespace Interop.hhdusbmcLib
 
 		private Device device;
 		// The running feed's token; Disconnect clears it, and the feed stops when it sees that.
-		private object feed;
+		private volatile object feed;
 
 		public Device ConnectedDevice
 		{

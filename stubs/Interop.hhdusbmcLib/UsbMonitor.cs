@@ -68,10 +68,11 @@ namespace Interop.hhdusbmcLib
 			get
 			{
 				ArrayList devices = new ArrayList();
+				string folder = Path.GetDirectoryName(Path.GetFullPath(path));
 				foreach(string line in File.ReadAllLines(path))
 				{
 					if(line.Trim().Length > 0)
-						devices.Add(Device.Parse(line, Path.GetDirectoryName(Path.GetFullPath(path))));
+						devices.Add(Device.Parse(line, folder));
 				}
 				return (Device[])devices.ToArray(typeof(Device));
 			}
