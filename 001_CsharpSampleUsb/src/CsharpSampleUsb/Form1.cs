@@ -240,7 +240,7 @@ namespace CsharpSampleUsb
 			if(listView1.SelectedItems.Count == 1)
 			{
 				// Tag is the "monitored" flag; every item built by RefreshDevices starts with a
-				// bool false, so the cast holds.
+				// bool, so the cast holds.
 				if ((bool)listView1.SelectedItems[0].Tag) // already exists such monitor
 				{
 					MessageBox.Show(this, "This device is already monitored");
@@ -372,9 +372,18 @@ namespace CsharpSampleUsb
 					imageList.Images.Add(System.Drawing.Icon.FromHandle(dev.Icon));
 				ListViewItem item = new ListViewItem(new string[] {dev.Name, dev.Present? "1" : "0",
 						dev.Location, dev.Manufacturer, dev.Key}, imageList.Images.Count - 1);
-				// Rebuilt rows start unmonitored; the bold font and true Tag set when monitoring
-				// started are not carried over.
+				// Rebuilt rows start unmonitored, except the device a monitor is connected to: it
+				// gets back the true Tag and bold font set when monitoring started.
 				item.Tag = (object)false;
+				foreach(Monitoring mon in CurrentMonitors)
+				{
+					Interop.hhdusbmcLib.Device connected = mon.monitor.ConnectedDevice;
+					if(connected != null && connected.Key == dev.Key)
+					{
+						item.Tag = (object)true;
+						item.Font = new System.Drawing.Font(item.Font, item.Font.Style | System.Drawing.FontStyle.Bold);
+					}
+				}
 				
 				listView1.Items.Add(item);
 			};

@@ -143,6 +143,14 @@ namespace CsharpSampleUsb.Tests
 			Start(0);
 			Assert.Equal("", CloseMessageBox(() => Get<Button>("StartMon").PerformClick()));
 			Assert.Single(tabs.TabPages);
+			// A device change rebuilds the list and keeps the monitored row marked.
+			File.AppendAllText(devices, "Audio\t1\tPort_4\tCMedia\tKEY4\n");
+			ListView list = Get<ListView>("listView1");
+			WaitFor(() => list.Items.Count == 3);
+			list.Items[0].Selected = true;
+			Assert.True(list.Items[0].Font.Bold);
+			Assert.Equal("", CloseMessageBox(() => Get<Button>("StartMon").PerformClick()));
+			Assert.Single(tabs.TabPages);
 		}
 
 		[Fact]
