@@ -17,6 +17,9 @@ namespace CsharpSampleUsb
 	{
 		#region Members
 		Interop.hhdusbmcLib.UsbMonitor mc;
+		// The connection point and cookie of this form's advise, kept to unadvise it on Dispose.
+		System.Runtime.InteropServices.ComTypes.IConnectionPoint cp;
+		int nCookie;
 		/// <summary>
 		/// Holds one boxed Monitoring per open tab; reading an entry yields a copy, which is enough
 		/// because both fields are references.
@@ -73,8 +76,6 @@ namespace CsharpSampleUsb
 			// device changes reach OnChange.
 			System.Runtime.InteropServices.ComTypes.IConnectionPointContainer CPContainer = (System.Runtime.InteropServices.ComTypes.IConnectionPointContainer)mc;
   			Guid guidIid = typeof(Interop.hhdusbmcLib._IUsbMonitorEvents).GUID;
-			System.Runtime.InteropServices.ComTypes.IConnectionPoint cp;			
-			int nCookie;
 			
 			CPContainer.FindConnectionPoint(ref guidIid, out cp);
 			cp.Advise(this, out nCookie);
@@ -85,6 +86,13 @@ namespace CsharpSampleUsb
 			if(disposing && components != null)
 			{
 				components.Dispose();
+			}
+			// Stops the device changes and monitor events that would call Invoke on disposed controls.
+			if(disposing && cp != null)
+			{
+				cp.Unadvise(nCookie);
+				foreach(Monitoring mon in CurrentMonitors)
+					mon.monitor.Disconnect();
 			}
 			base.Dispose(disposing);
 		}
@@ -148,13 +156,17 @@ namespace CsharpSampleUsb
 			// 
 			this.ColName.Text = "Name";
 			// 
+			// Present
+			// 
+			this.Present.Text = "Connected";
+			// 
 			// Location
 			// 
 			this.Location.Text = "Port";
 			// 
 			// Manufacturer
 			// 
-			this.Manufacturer.Text = "Connected";
+			this.Manufacturer.Text = "Manufacturer";
 			// 
 			// Key
 			// 
@@ -248,6 +260,7 @@ namespace CsharpSampleUsb
 				};
 				
 				ListViewItem select;
+				TabPage page = null;
 				
 				try
 				{
@@ -255,7 +268,7 @@ namespace CsharpSampleUsb
 					// Indexes mc.Devices by list position, which matches because RefreshDevices
 					// adds exactly one item per device in enumeration order.
 					Interop.hhdusbmcLib.Device dev = (Interop.hhdusbmcLib.Device)mc.Devices[listView1.SelectedIndices[0]];
-					TabPage page = new TabPage(dev.Name);
+					page = new TabPage(dev.Name);
 					tabControl1.Controls.Add(page);
 					Listener listener = new Listener(page, monitor);
 					object headersOnly = false;
@@ -268,7 +281,10 @@ namespace CsharpSampleUsb
 				}
 				catch(Exception)
 				{
-					// On any failure the row is not marked, so it can be started again.
+					// On any failure the row is not marked and its tab is removed, so it can be started again.
+					if(page != null)
+						tabControl1.Controls.Remove(page);
+					MessageBox.Show(this, "Can not start monitoring", "Error");
 					return ;
 				};
 				
@@ -388,7 +404,10 @@ namespace CsharpSampleUsb
 				listView1.Items.Add(item);
 			};
 			
+			ImageList old = listView1.SmallImageList;
 			listView1.SmallImageList = imageList;
+			if(old != null)
+				old.Dispose();
 			OnRefresh();
 		}
 		
