@@ -41,7 +41,7 @@ namespace CsharpSampleUsb
 		private System.Windows.Forms.ListView listView1;
 		private System.Windows.Forms.ColumnHeader ColName;
 		private System.Windows.Forms.ColumnHeader Present;
-		private System.Windows.Forms.ColumnHeader Location;
+		private System.Windows.Forms.ColumnHeader ColLocation;
 		private System.Windows.Forms.ColumnHeader Manufacturer;
 		private System.Windows.Forms.ColumnHeader Key;
 		private System.Windows.Forms.Button StopMon;
@@ -107,7 +107,7 @@ namespace CsharpSampleUsb
 			this.listView1 = new System.Windows.Forms.ListView();
 			this.ColName = new System.Windows.Forms.ColumnHeader();
 			this.Present = new System.Windows.Forms.ColumnHeader();
-			this.Location = new System.Windows.Forms.ColumnHeader();
+			this.ColLocation = new System.Windows.Forms.ColumnHeader();
 			this.Manufacturer = new System.Windows.Forms.ColumnHeader();
 			this.Key = new System.Windows.Forms.ColumnHeader();
 			this.StopMon = new System.Windows.Forms.Button();
@@ -138,7 +138,7 @@ namespace CsharpSampleUsb
 			this.listView1.Columns.AddRange(new System.Windows.Forms.ColumnHeader[] {
 				this.ColName,
 				this.Present,
-				this.Location,
+				this.ColLocation,
 				this.Manufacturer,
 				this.Key});
 			this.listView1.FullRowSelect = true;
@@ -160,9 +160,9 @@ namespace CsharpSampleUsb
 			// 
 			this.Present.Text = "Connected";
 			// 
-			// Location
+			// ColLocation
 			// 
-			this.Location.Text = "Port";
+			this.ColLocation.Text = "Port";
 			// 
 			// Manufacturer
 			// 
