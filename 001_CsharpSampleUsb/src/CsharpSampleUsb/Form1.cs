@@ -291,7 +291,7 @@ namespace CsharpSampleUsb
 				// show the selected item in bold
 				
 				select = listView1.SelectedItems[0];
-				select.Tag = (object)true;
+				select.Tag = true;
 				select.Font = new System.Drawing.Font(select.Font, select.Font.Style | System.Drawing.FontStyle.Bold);
 			};
 		}
@@ -308,7 +308,7 @@ namespace CsharpSampleUsb
 				{
 					Monitoring mon = (Monitoring)CurrentMonitors[nI];
 					// Reference equality picks the monitor that owns this tab's list box.
-					if((object)mon.listener.list == (object)page.Controls[0])
+					if(mon.listener.list == page.Controls[0])
 						break;
 				};
 				
@@ -330,7 +330,7 @@ namespace CsharpSampleUsb
 					{
 						if(item.SubItems[0].Text == name)
 						{
-							item.Tag = (object)false;
+							item.Tag = false;
 							item.Font = Control.DefaultFont;
 							break;
 						}
@@ -356,7 +356,7 @@ namespace CsharpSampleUsb
 				for(nI = 0; nI < CurrentMonitors.Count; nI ++)
 				{
 					Monitoring mon = (Monitoring)CurrentMonitors[nI];
-					if((object)mon.listener.list == (object)page.Controls[0])
+					if(mon.listener.list == page.Controls[0])
 					{
 						list = mon.listener.list ;
 						break;
@@ -390,13 +390,13 @@ namespace CsharpSampleUsb
 						dev.Location, dev.Manufacturer, dev.Key}, imageList.Images.Count - 1);
 				// Rebuilt rows start unmonitored, except the device a monitor is connected to: it
 				// gets back the true Tag and bold font set when monitoring started.
-				item.Tag = (object)false;
+				item.Tag = false;
 				foreach(Monitoring mon in CurrentMonitors)
 				{
 					Interop.hhdusbmcLib.Device connected = mon.monitor.ConnectedDevice;
 					if(connected != null && connected.Key == dev.Key)
 					{
-						item.Tag = (object)true;
+						item.Tag = true;
 						item.Font = new System.Drawing.Font(item.Font, item.Font.Style | System.Drawing.FontStyle.Bold);
 					}
 				}
@@ -413,9 +413,8 @@ namespace CsharpSampleUsb
 		
 		private void OnRefresh()
 		{
-			foreach(object o in listView1.Columns)
+			foreach(ColumnHeader c in listView1.Columns)
 			{
-				ColumnHeader c = (ColumnHeader)o;
 				// Width -1 sizes each column to its longest item.
 				c.Width = -1;
 			};
@@ -432,7 +431,7 @@ namespace CsharpSampleUsb
 				TabPage t = (TabPage)tabControl1.Controls[nI];
 				if(t.Controls.Count > 0)
 				{
-					Control c = (Control)t.Controls[0];
+					Control c = t.Controls[0];
 					// Insets the tab's list box by 4 px in each dimension.
 					c.Width = t.ClientSize.Width - 4;
 					c.Height = t.ClientSize.Height - 4;

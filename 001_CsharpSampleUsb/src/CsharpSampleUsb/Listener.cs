@@ -385,7 +385,7 @@ namespace CsharpSampleUsb
 		private char Char(byte val)
 		{
 			// Only codes 32..127 are returned as characters: 0x41 gives 'A', 0x0A gives '.'.
-			if(val >= (byte)32 && val <= 127)
+			if(val >= 32 && val <= 127)
 				return (char)val;
 			return '.';
 		}
