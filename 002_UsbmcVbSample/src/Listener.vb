@@ -122,13 +122,13 @@ Public Class Listener
     Private Sub [monitor_OnGetFrameLength](ByVal [time] As Date, ByVal [packet] As System.Array, ByVal [FrameLength] As UInteger, ByVal [FrameNumber] As UInteger)
         [Dump]([time], "OnGetFrameLength")
     End Sub
-    Private Sub [monitor_OnReleaseFrameLengthControl](ByVal [time] As Date, ByVal [packet] As System.Array, ByVal [int] As UInt16)
+    Private Sub [monitor_OnReleaseFrameLengthControl](ByVal [time] As Date, ByVal [packet] As System.Array, ByVal [Interface] As UInt16)
         [Dump]([time], "OnReleaseFrameLengthControl")
     End Sub
-    Private Sub [monitor_OnTakeFrameLengthControl](ByVal [time] As Date, ByVal [packet] As System.Array, ByVal [int] As UInt16)
+    Private Sub [monitor_OnTakeFrameLengthControl](ByVal [time] As Date, ByVal [packet] As System.Array, ByVal [Interface] As UInt16)
         [Dump]([time], "OnTakeFrameLengthControl")
     End Sub
-    Private Sub [monitor_OnGetInterface](ByVal [time] As Date, ByVal [packet] As System.Array, ByVal [int] As UInt16)
+    Private Sub [monitor_OnGetInterface](ByVal [time] As Date, ByVal [packet] As System.Array, ByVal [Interface] As UInt16)
         [Dump]([time], "OnGetInterface")
     End Sub
     Private Sub [monitor_OnClassOther](ByVal [time] As Date, ByVal [packet] As System.Array, ByVal [RequestTypeReservedBits] As Byte, ByVal [Request] As Byte, ByVal [Value] As UInt16)
